@@ -1,4 +1,4 @@
-<%@ Page Language="VB" AutoEventWireup="false" CodeFile="default.aspx.vb" Inherits="admin_privilegedaccounts_default" ViewStateEncryptionMode="Always" %>
+<%@ Page Language="VB" AutoEventWireup="false" CodeBehind="default.aspx.vb" Inherits="admin_privilegedaccounts_default" ViewStateEncryptionMode="Always" %>
 
 <!DOCTYPE html>
 

@@ -9,7 +9,7 @@ Partial Public Class admin_privilegedaccounts_default
     Implements System.Web.SessionState.IRequiresSessionState
 
 
-    Public Sub New()
+    Private Sub Page_Init(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Init
         AddHandler RadGrid1.ItemDataBound, AddressOf RadGrid1_ItemDataBound
     End Sub
 
@@ -287,6 +287,21 @@ Partial Public Class admin_privilegedaccounts_default
 
     End Sub
 
+
+    ' Gives each row's menu items "PrivilegedAccountID¿Description¿UserName", which RadMenu1_ItemClick
+    ' splits, and disables the description link of a row that the user has no permissions to.
+    Protected Sub RadGrid1_ItemDataBound(ByVal sender As Object, ByVal e As Telerik.Web.UI.GridItemEventArgs)
+        If TypeOf e.Item Is Telerik.Web.UI.GridDataItem Then
+            Dim item As Telerik.Web.UI.GridDataItem = e.Item
+            Dim RadMenu1 As Telerik.Web.UI.RadMenu = item.FindControl("RadMenu1")
+            For Each menuItem As Telerik.Web.UI.RadMenuItem In RadMenu1.Items(0).Items
+                menuItem.Value = item.GetDataKeyValue("PrivilegedAccountID") & "¿" & item.GetDataKeyValue("Description") & "¿" & item.GetDataKeyValue("UserName")
+            Next
+            If item.GetDataKeyValue("HasPermissions") = False Then
+                DisableLinkButton(item.FindControl("LinkButton1"))
+            End If
+        End If
+    End Sub
 
     Protected Sub RadGrid1_PreRender(ByVal sender As Object, ByVal e As System.EventArgs) Handles RadGrid1.PreRender
         ' Visibility is set again on every render from session, so it survives rebinds. An unset
