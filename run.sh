@@ -26,10 +26,11 @@ serve() {
   local site=$1 fastcgi=$2 run=$(mktemp -d)
   shift 2
   [ -f "$site/App_Data/credentials.db" ] || cat src/App_Data/schema.sql src/App_Data/sample-data.sql | sqlite3 "$site/App_Data/credentials.db"
+  grep -v REMOTE_USER /etc/nginx/fastcgi_params > "$run/fastcgi_params"
   {
     echo "daemon off; pid $run/nginx.pid; error_log stderr; events {} http { access_log off;"
     for server in "$@"; do
-      echo "server { listen 127.0.0.1:${server%%:*}; root $site; location / { include /etc/nginx/fastcgi_params;"
+      echo "server { listen 127.0.0.1:${server%%:*}; root $site; location / { include $run/fastcgi_params;"
       echo "fastcgi_param SCRIPT_FILENAME \$document_root\$fastcgi_script_name; fastcgi_param PATH_INFO \"\";"
       echo "fastcgi_param REMOTE_USER \"${server#*:}\"; fastcgi_pass 127.0.0.1:$fastcgi; } }"
     done

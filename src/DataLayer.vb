@@ -29,7 +29,9 @@ Namespace Passwordstate
             If Session("UserID") IsNot Nothing Then Return
             Dim user As String = HttpContext.Current.Request.ServerVariables("REMOTE_USER")
             If Query("SELECT UserID FROM UserAccounts WHERE UserID = @UserID", "@UserID", user).Rows.Count = 0 Then
-                Throw New HttpException(403, "No known user is signed in to open " & path & ".")
+                HttpContext.Current.Response.StatusCode = 403
+                HttpContext.Current.Response.Write("No known user is signed in.")
+                HttpContext.Current.Response.End()
             End If
             Dim settings = Query("SELECT PassiveNode, RestrictPrivAccountPerms FROM SystemSettings").Rows(0)
             Session("UserID") = user
