@@ -9,7 +9,7 @@ cd "$(dirname "$0")"
 root=$PWD
 
 need=""
-for package in mono-devel libmono-system-web4.0-cil libmono-sqlite4.0-cil mono-fastcgi-server4 nginx-light sqlite3; do
+for package in mono-devel libmono-system-web4.0-cil libmono-sqlite4.0-cil mono-fastcgi-server4 nginx-light sqlite3 curl; do
   dpkg -s $package >/dev/null 2>&1 || need="$need $package"
 done
 if [ -n "$need" ]; then
@@ -39,6 +39,7 @@ serve() {
   PATH="$root/stubs:$PATH" fastcgi-mono-server4 /applications=/:"$site" /socket=tcp:127.0.0.1:$fastcgi &
   nginx -c "$run/nginx.conf" &
   trap 'kill $(jobs -p) 2>/dev/null' EXIT
+  trap 'exit 130' INT TERM
 }
 
 if [ "$1" != test ]; then

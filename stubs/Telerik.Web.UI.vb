@@ -23,7 +23,7 @@ Namespace Telerik.Web.UI
         End Function
 
         Function Raise(control As Control, handler As String, textJs As String, valueJs As String, postBack As String) As String
-            control.Page.ClientScript.RegisterClientScriptBlock(GetType(ClientEvents), "radRaise", Script, True)
+            control.Page.ClientScript.RegisterStartupScript(GetType(ClientEvents), "radRaise", Script, True)
             Return "radRaise(" & Js(handler) & "," & textJs & "," & valueJs & ",function(){" & postBack & "})"
         End Function
     End Module
