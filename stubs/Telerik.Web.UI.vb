@@ -377,12 +377,12 @@ Namespace Telerik.Web.UI
         Public Sub Rebind()
             RaiseEvent NeedDataSource(Me, New GridNeedDataSourceEventArgs)
             Dim table As DataTable = DataSource
-            table.CaseSensitive = GroupingSettings.CaseSensitive
             Dim sort = If(table.Columns.Contains(SortExpression), SortExpression & If(SortDescending, " DESC", ""), "")
             Dim comparison = If(GroupingSettings.CaseSensitive, StringComparison.Ordinal, StringComparison.OrdinalIgnoreCase)
+            Dim filters = Enumerable.Range(0, Columns.Count).Select(AddressOf FilterText).ToArray()
             Dim rows = New DataView(table, "", sort, DataViewRowState.CurrentRows).Cast(Of DataRowView)().Where(
                 Function(row) Enumerable.Range(0, Columns.Count).All(
-                    Function(i) FilterText(i) = "" OrElse row(Columns(i).DataField).ToString().IndexOf(FilterText(i), comparison) >= 0)).ToList()
+                    Function(i) filters(i) = "" OrElse row(Columns(i).DataField).ToString().IndexOf(filters(i), comparison) >= 0)).ToList()
             RowCount = rows.Count
             Controls.Clear()
             For Each row In If(AllowPaging, rows.Skip(CurrentPageIndex * PageSize).Take(PageSize), rows)
