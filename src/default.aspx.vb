@@ -154,13 +154,13 @@ Partial Public Class admin_privilegedaccounts_default
         Dim confirmValue As String = "displayPopupMessage('Grid Settings Successfully Saved.');"
 
         ' Add Javascript To Page
-        ScriptManager.RegisterStartupScript(Me, Me.GetType(), "runJavaScript", confirmValue.ToString(), True)
+        ScriptManager.RegisterStartupScript(Me, Me.GetType(), "runJavaScript", confirmValue, True)
 
     End Sub
 
     Protected Sub RadMenu1_ItemClick(ByVal sender As Object, ByVal e As Telerik.Web.UI.RadMenuEventArgs)
 
-        Dim strTemp As String = e.Item.Value.ToString
+        Dim strTemp As String = e.Item.Value
 
         ' The item value holds ID, description and user name separated by "¿". A value with fewer
         ' than three parts makes the strId(2) read below throw.
@@ -176,7 +176,7 @@ Partial Public Class admin_privilegedaccounts_default
 
             ' An account with no user name yet shows an alert instead of opening the permissions
             ' page.
-            If strId(2).ToString = "" Then
+            If strId(2) = "" Then
                 Session("AlertText") = "Before applying permissions to this Privileged Account, please first click on the record itself and specify the appropriate UserName and Password."
                 Dim scriptString As String = "top.openMyRadWindow('/help/alert.aspx', 625, 240);"
                 ScriptManager.RegisterStartupScript(Me, Me.GetType(), "JavaScript", scriptString, True)
@@ -185,8 +185,7 @@ Partial Public Class admin_privilegedaccounts_default
                 Session("PrivilegedAccountID") = strId(0)
                 Session("PrivUserName") = strId(2)
                 Session("CredentialDescription") = strId(1)
-                Dim NavUrl As String = "permissions.aspx"
-                Response.Redirect(NavUrl)
+                Response.Redirect("permissions.aspx")
             End If
 
         ElseIf Action = "Delete" Then
@@ -223,7 +222,6 @@ Partial Public Class admin_privilegedaccounts_default
 
     Protected Sub QueryAccountTypes()
 
-        Dim SortExpression As String = ""
         Dim counter As Integer = 1
         Dim dt As New DataTable
 
@@ -254,9 +252,9 @@ Partial Public Class admin_privilegedaccounts_default
             Next
 
         Catch ex As Exception
-            System.Web.HttpContext.Current.Session("ErrorCode") = ex.Message.ToString
-            System.Web.HttpContext.Current.Session("stacktrace") = ex.StackTrace.ToString
-            Common.AddDebugInfoData("General Error", "Error Code = " & ex.Message.ToString & ", StackTrace = " & ex.StackTrace.ToString, "Error")
+            System.Web.HttpContext.Current.Session("ErrorCode") = ex.Message
+            System.Web.HttpContext.Current.Session("stacktrace") = ex.StackTrace
+            Common.AddDebugInfoData("General Error", "Error Code = " & ex.Message & ", StackTrace = " & ex.StackTrace, "Error")
         Finally
             dt.Dispose()
         End Try
