@@ -60,7 +60,7 @@ Partial Public Class admin_privilegedaccounts_default
     ''' </summary>
     Sub QuerySites()
 
-        Dim FirstThing As New Telerik.Web.UI.RadComboBoxItem
+        Dim AllSitesItem As New Telerik.Web.UI.RadComboBoxItem
 
         Dim SiteIDs(0) As String
         SiteIDs(0) = ""
@@ -79,15 +79,15 @@ Partial Public Class admin_privilegedaccounts_default
             i += 1
         Next
 
-        FirstThing.Text = "-- All Site Locations --"
-        FirstThing.Value = ""
-        FirstThing.Selected = True
-        Sites.Items.Insert(0, FirstThing)
+        AllSitesItem.Text = "-- All Site Locations --"
+        AllSitesItem.Value = ""
+        AllSitesItem.Selected = True
+        Sites.Items.Insert(0, AllSitesItem)
 
-        Dim SecondThing As New Telerik.Web.UI.RadComboBoxItem
-        SecondThing.Text = "Internal"
-        SecondThing.Value = "0"
-        Sites.Items.Insert(1, SecondThing)
+        Dim InternalSiteItem As New Telerik.Web.UI.RadComboBoxItem
+        InternalSiteItem.Text = "Internal"
+        InternalSiteItem.Value = "0"
+        Sites.Items.Insert(1, InternalSiteItem)
 
         Sites.DataBind()
 
@@ -160,12 +160,12 @@ Partial Public Class admin_privilegedaccounts_default
 
     Protected Sub RadMenu1_ItemClick(ByVal sender As Object, ByVal e As Telerik.Web.UI.RadMenuEventArgs)
 
-        Dim strTemp As String = e.Item.Value
+        Dim itemValue As String = e.Item.Value
 
         ' The item value holds ID, description and user name separated by "¿". A value with fewer
-        ' than three parts makes the strId(2) read below throw.
+        ' than three parts makes the valueParts(2) read below throw.
         Dim delimiter As Char() = {"¿"c}
-        Dim strId() As String = strTemp.Split(delimiter)
+        Dim valueParts() As String = itemValue.Split(delimiter)
 
         Dim Action As String = e.Item.Text
 
@@ -176,26 +176,26 @@ Partial Public Class admin_privilegedaccounts_default
 
             ' An account with no user name yet shows an alert instead of opening the permissions
             ' page.
-            If strId(2) = "" Then
+            If valueParts(2) = "" Then
                 Session("AlertText") = "Before applying permissions to this Privileged Account, please first click on the record itself and specify the appropriate UserName and Password."
                 Dim scriptString As String = "top.openMyRadWindow('/help/alert.aspx', 625, 240);"
                 ScriptManager.RegisterStartupScript(Me, Me.GetType(), "JavaScript", scriptString, True)
 
             Else
-                Session("PrivilegedAccountID") = strId(0)
-                Session("PrivUserName") = strId(2)
-                Session("CredentialDescription") = strId(1)
+                Session("PrivilegedAccountID") = valueParts(0)
+                Session("PrivUserName") = valueParts(2)
+                Session("CredentialDescription") = valueParts(1)
                 Response.Redirect("permissions.aspx")
             End If
 
         ElseIf Action = "Delete" Then
 
-            If PrivilegedAccount.PrivilegedAccountInUse(strId(0)) Then
+            If PrivilegedAccount.PrivilegedAccountInUse(valueParts(0)) Then
                 Me.RadAjaxManager1.Alert("It appears the selected Privileged Account is in use and cannot be deleted. Please check Password Reset and Validation Scripts, Active Directory Domains and Discovery Jobs.")
             Else
                 ' The argument order is ID, user name, description, which differs from the order
                 ' in the value.
-                PrivilegedAccount.DeletePrivilegedAccount(strId(0), strId(2), strId(1))
+                PrivilegedAccount.DeletePrivilegedAccount(valueParts(0), valueParts(2), valueParts(1))
             End If
 
             ' The grid rebinds even when the delete is refused.
