@@ -1,4 +1,4 @@
-' One test for each job of /default.aspx, then the rules that they rest on. The sample data's
+' One test for each thing that /default.aspx does, then the rules beneath them. The sample data's
 ' security administrator, secadmin, has permissions to credentials 1 to 4 (2 through a group).
 Public Class PageTests
     Private Shared ReadOnly Mine As String() = {"Brisbane SQL SA", "Corp Domain Admin", "London Linux Root", "New York Windows Admin"}
